@@ -8,7 +8,7 @@ Public Class FormTests
     Private Shared Function NewForm(ByVal key As Long) As frm_PDF
         Environment.SetEnvironmentVariable("MONO_BROWSER_ENGINE", "webkit")
         Dim form As New frm_PDF()
-        form.CreateControl()
+        ' Only the handle: showing the form would run Form1_Load, which ends this process.
         Dim h As IntPtr = form.Handle
         SetField(form, "myConnString", "Data Source=127.0.0.1," & Server.Port & ";User ID=sa;Password=x")
         SetField(form, "myNpp", 7L)
@@ -21,7 +21,7 @@ Public Class FormTests
     End Sub
 
     ''' <summary>Calls a handler while a timer answers the dialogs it opens: the file dialog gets
-    ''' the file typed in, any other dialog is closed. Returns how many dialogs were seen.</summary>
+    ''' the file name and Open, any other dialog is closed. Returns how many dialogs were seen.</summary>
     Private Shared Function CallWithDialogs(ByVal form As frm_PDF, ByVal name As String, ByVal file As String, ByVal ParamArray args() As Object) As Integer
         Dim seen As Integer = 0
         Dim timer As New Timer With {.Interval = 300}

@@ -12,6 +12,7 @@ Public Class TdsServer
         Public Name As String
         Public IsOutput As Boolean
         Public TypeCode As Byte
+        ''' <summary>The type info after the type code, which an output value is sent back with.</summary>
         Public TypeInfo As Byte()
         Public Value As Object
     End Class
@@ -65,7 +66,7 @@ Public Class TdsServer
                     Dim type As Byte
                     Dim message() As Byte = ReadMessage(stream, type)
                     Select Case type
-                        Case &H12 ' prelogin: version 0, encryption not supported, no MARS
+                        Case &H12 ' prelogin: version 16, encryption not supported, no MARS
                             Send(stream, New Byte() {0, 0, 16, 0, 6, 1, 0, 22, 0, 1, 4, 0, 23, 0, 1, &HFF, 16, 0, 0, 0, 0, 0, 2, 0})
                         Case &H10 ' login: acknowledged as TDS 7.4
                             Dim reply As New MemoryStream()
@@ -82,10 +83,6 @@ Public Class TdsServer
                             Send(stream, reply.ToArray())
                         Case 3 ' RPC
                             Send(stream, CallProcedure(message))
-                        Case Else
-                            Dim reply As New MemoryStream()
-                            WriteDone(New BinaryWriter(reply), &HFD, 0, 0)
-                            Send(stream, reply.ToArray())
                     End Select
                 Loop
             Catch ex As EndOfStreamException
@@ -219,11 +216,12 @@ Public Class TdsServer
             w.Write(CByte(1))
             w.Write(0)
             w.Write(CUShort(0))
+            w.Write(p.TypeCode)
             w.Write(p.TypeInfo)
             If p.TypeCode = &H26 Then
                 If value Is Nothing Then
                     w.Write(CByte(0))
-                ElseIf p.TypeInfo(1) = 8 Then
+                ElseIf p.TypeInfo(0) = 8 Then
                     w.Write(CByte(8))
                     w.Write(CLng(value))
                 Else
@@ -246,30 +244,16 @@ Public Class TdsServer
         Return CLng(npp) & "|" & CLng(column) & "|" & CLng(key)
     End Function
 
-    ''' <summary>Reads one RPC parameter: its name, status, type info and value.</summary>
+    ''' <summary>Reads one RPC parameter: its name, status, type info and value. The calls send
+    ''' bigint and int (INTN), nvarchar and image parameters.</summary>
     Private Shared Function ReadParameter(ByVal r As BinaryReader) As Parameter
         Dim p As New Parameter
         p.Name = Encoding.Unicode.GetString(r.ReadBytes(r.ReadByte() * 2))
         p.IsOutput = (r.ReadByte() And 1) = 1
-        Dim start As Long = r.BaseStream.Position
         p.TypeCode = r.ReadByte()
-        Dim maxLength As Integer
         Select Case p.TypeCode
             Case &H26
-                maxLength = r.ReadByte()
-            Case &H22, &H23, &H63
-                maxLength = r.ReadInt32()
-            Case Else
-                maxLength = r.ReadUInt16()
-        End Select
-        Dim isText As Boolean = Array.IndexOf(New Byte() {&HA7, &HAF, &HE7, &HEF, &H23, &H63}, p.TypeCode) >= 0
-        If isText Then r.ReadBytes(5)
-        Dim length As Integer = CInt(r.BaseStream.Position - start)
-        r.BaseStream.Position = start
-        p.TypeInfo = r.ReadBytes(length)
-        Dim data() As Byte = Nothing
-        Select Case p.TypeCode
-            Case &H26
+                p.TypeInfo = New Byte() {r.ReadByte()}
                 Dim size As Integer = r.ReadByte()
                 If size > 0 Then
                     Dim number(7) As Byte
@@ -281,32 +265,17 @@ Public Class TdsServer
                     End If
                     p.Value = BitConverter.ToInt64(number, 0)
                 End If
-                Return p
-            Case &H22, &H23, &H63
+            Case &H22
+                r.ReadInt32()
                 Dim size As Integer = r.ReadInt32()
-                If size >= 0 Then data = r.ReadBytes(size)
+                If size >= 0 Then p.Value = r.ReadBytes(size)
+            Case &HE7
+                p.TypeInfo = r.ReadBytes(7)
+                Dim size As Integer = r.ReadUInt16()
+                If size <> &HFFFF Then p.Value = Encoding.Unicode.GetString(r.ReadBytes(size))
             Case Else
-                If maxLength = &HFFFF Then
-                    If r.ReadUInt64() <> ULong.MaxValue Then
-                        Dim chunks As New MemoryStream()
-                        Dim size As Integer = r.ReadInt32()
-                        While size > 0
-                            chunks.Write(r.ReadBytes(size), 0, size)
-                            size = r.ReadInt32()
-                        End While
-                        data = chunks.ToArray()
-                    End If
-                Else
-                    Dim size As Integer = r.ReadUInt16()
-                    If size <> &HFFFF Then data = r.ReadBytes(size)
-                End If
+                Throw New NotSupportedException("parameter type " & p.TypeCode)
         End Select
-        If isText AndAlso data IsNot Nothing Then
-            p.Value = If(p.TypeCode = &HE7 OrElse p.TypeCode = &HEF OrElse p.TypeCode = &H63,
-                         Encoding.Unicode.GetString(data), Encoding.Default.GetString(data))
-        Else
-            p.Value = data
-        End If
         Return p
     End Function
 End Class
