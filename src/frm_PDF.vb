@@ -100,6 +100,7 @@ Public Class frm_PDF
 
         ' Fill the rectangle.
         e.Graphics.FillRectangle(grad_brush, rect)
+        grad_brush.Dispose()
     End Sub
 
     Private Sub Form1_Load() Handles Me.Load
@@ -166,7 +167,8 @@ Public Class frm_PDF
 
         Dim cryptostream As CryptoStream = InternalDecrypt(data, password)
         Dim finalstream As BinaryReader = New BinaryReader(cryptostream)
-        Return finalstream.ReadBytes(finalstream.BaseStream.Length)
+        ' A CryptoStream has no Length; the plain text is never longer than the encrypted data.
+        Return finalstream.ReadBytes(data.Length)
 
     End Function
 
@@ -231,7 +233,7 @@ Public Class frm_PDF
             da.Fill(ds)
             If ds.Rows.Count > 0 Then
                 ' Only the first row is used. ImageData must hold a byte array, and anything else
-                ' throws and is silently ignored.
+                ' throws and is reported below.
                 Dim ms As New MemoryStream(DirectCast(ds.Rows(0)("ImageData"), Byte()))
                 ms.WriteTo(Myms)
 
@@ -250,7 +252,9 @@ Public Class frm_PDF
                 btn_LoadFromFile.Enabled = True
             End If
         Catch ex As Exception
-
+            MsgBox("Документ не прочитан" & vbCrLf & ex.Message)
+        Finally
+            myConn.Close()
         End Try
     End Sub
 
@@ -306,7 +310,9 @@ Public Class frm_PDF
             myCommand.ExecuteNonQuery()
 
         Catch ex As Exception
-
+            MsgBox("Документ не удален" & vbCrLf & ex.Message)
+        Finally
+            myConn.Close()
         End Try
     End Sub
 
@@ -321,6 +327,7 @@ Public Class frm_PDF
             ' below.
             Dim MyData(fs.Length - 1) As Byte
             fs.Read(MyData, 0, System.Convert.ToInt32(fs.Length))
+            fs.Close()
             If myConn1.State = ConnectionState.Closed Then
                 myConn1.Open()
             End If
@@ -354,11 +361,13 @@ Public Class frm_PDF
             End If
             myCommand.ExecuteNonQuery()
             MsgBox("Документ загружен")
-            ' The form closes only after both calls succeed. On any error it stays open and shows
-            ' no message.
+            ' The form closes only after both calls succeed. On any error it stays open and says so.
             Me.Close()
         Catch ex As Exception
-
+            MsgBox("Документ не загружен" & vbCrLf & ex.Message)
+        Finally
+            myConn.Close()
+            myConn1.Close()
         End Try
     End Sub
 

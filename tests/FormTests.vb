@@ -112,6 +112,12 @@ Public Class FormTests
         Assert.Equal(file.Substring(0, file.Length - 4), form.txt_Description.Text)
         Assert.Equal(System.IO.File.ReadAllBytes(file), System.IO.File.ReadAllBytes(shown))
         Assert.True(form.btn_ClearFromBase.Enabled)
+        ' A chosen file that is gone by Save: the failure is told and the form stays open.
+        Dim failing As frm_PDF = NewForm(14)
+        CallWithDialogs(failing, "OpenPDF_Click", file)
+        System.IO.File.Delete(file)
+        Assert.Equal(1, CallWithDialogs(failing, "Btn_SaveToBase_Click", "", Nothing, EventArgs.Empty))
+        Assert.False(failing.wbDocument.IsDisposed)
     End Sub
 
     <Fact>
@@ -125,9 +131,12 @@ Public Class FormTests
     <Fact>
     Public Sub ClearFromBase_RemovesTheDocument()
         SaveToBase(13, NewPdf())
-        CallWithDialogs(NewForm(13), "Btn_ClearFromBase_Click", "", Nothing, EventArgs.Empty)
+        Assert.Equal(0, CallWithDialogs(NewForm(13), "Btn_ClearFromBase_Click", "", Nothing, EventArgs.Empty))
         Dim form As frm_PDF = NewForm(13)
         form.DisplayImage()
         Assert.Equal("Документ отсутствует", form.txt_Description.Text)
+        ' A delete that can't reach the database is told.
+        SetField(form, "myConnString", "Data Source=127.0.0.1,1;Connect Timeout=1;User ID=sa;Password=x")
+        Assert.Equal(1, CallWithDialogs(form, "Btn_ClearFromBase_Click", "", Nothing, EventArgs.Empty))
     End Sub
 End Class
