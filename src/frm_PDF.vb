@@ -103,7 +103,7 @@ Public Class frm_PDF
         grad_brush.Dispose()
     End Sub
 
-    Private Sub Form1_Load() Handles Me.Load
+    Private Sub frm_PDF_Load() Handles Me.Load
         Try
             Dim myCommand As String = Command.ToString
             ' If there are no start parameters, the program ends immediately.
@@ -174,7 +174,7 @@ Public Class frm_PDF
 
     Function Decrypt2(ByVal data As String, ByVal password As String) As String
 
-        ' Invalid Base64 throws FormatException here. When called from Form1_Load, that ends the
+        ' Invalid Base64 throws FormatException here. When called from frm_PDF_Load, that ends the
         ' process.
         Dim cryptostream As CryptoStream = InternalDecrypt(System.Convert.FromBase64String(data), password)
         Dim sr As StreamReader = New StreamReader(cryptostream)

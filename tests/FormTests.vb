@@ -4,11 +4,11 @@ Imports System.Reflection
 Public Class FormTests
     Private Shared ReadOnly Server As New TdsServer(0)
 
-    ''' <summary>A form as Form1_Load leaves it for record key, without running Form1_Load itself.</summary>
+    ''' <summary>A form as frm_PDF_Load leaves it for record key, without running frm_PDF_Load itself.</summary>
     Private Shared Function NewForm(ByVal key As Long) As frm_PDF
         Environment.SetEnvironmentVariable("MONO_BROWSER_ENGINE", "webkit")
         Dim form As New frm_PDF()
-        ' Only the handle: showing the form would run Form1_Load, which ends this process.
+        ' Only the handle: showing the form would run frm_PDF_Load, which ends this process.
         Dim h As IntPtr = form.Handle
         SetField(form, "myConnString", "Data Source=127.0.0.1," & Server.Port & ";User ID=sa;Password=x")
         SetField(form, "myNpp", 7L)
