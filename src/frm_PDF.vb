@@ -153,12 +153,12 @@ Public Class frm_PDF
     Function InternalDecrypt(ByVal data() As Byte, ByVal password As String) As CryptoStream
 
         Dim RMCrypto As Rijndael = Rijndael.Create()
-        Dim desKey As PasswordDeriveBytes = New PasswordDeriveBytes(password, Nothing)
-        Dim DESIV() As Byte = New Byte(16) {}
+        Dim keyDerivation As PasswordDeriveBytes = New PasswordDeriveBytes(password, Nothing)
+        Dim IV() As Byte = New Byte(16) {}
         Dim ms As MemoryStream = New MemoryStream(data)
         ' The key is the first 16 bytes from PasswordDeriveBytes with no salt. The same password
         ' always gives the same key, so the side that encrypts must derive it the same way.
-        Dim Decryptor As ICryptoTransform = RMCrypto.CreateDecryptor(desKey.GetBytes(16), DESIV)
+        Dim Decryptor As ICryptoTransform = RMCrypto.CreateDecryptor(keyDerivation.GetBytes(16), IV)
         Return New CryptoStream(ms, Decryptor, CryptoStreamMode.Read)
 
     End Function
