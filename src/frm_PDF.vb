@@ -117,7 +117,7 @@ Public Class frm_PDF
                 ' the Base64 encrypted connection string, 1 to 7 are numeric keys converted
                 ' implicitly to Long, 8 is the mode and 9 is the link. With fewer fields or a
                 ' non-numeric key, the Catch below ends the process.
-                myConnString = Decrypt2(MyarrayTemp(0).ToString, "<parameters-password>")
+                myConnString = DecryptString(MyarrayTemp(0).ToString, "<parameters-password>")
                 myNpp = MyarrayTemp(1)
                 myNppColumn = MyarrayTemp(2)
                 myPKDD = MyarrayTemp(3)
@@ -163,7 +163,7 @@ Public Class frm_PDF
 
     End Function
 
-    Function Decrypt1(ByVal data() As Byte, ByVal password As String) As Byte()
+    Function DecryptBytes(ByVal data() As Byte, ByVal password As String) As Byte()
 
         Dim cryptostream As CryptoStream = InternalDecrypt(data, password)
         Dim finalstream As BinaryReader = New BinaryReader(cryptostream)
@@ -172,7 +172,7 @@ Public Class frm_PDF
 
     End Function
 
-    Function Decrypt2(ByVal data As String, ByVal password As String) As String
+    Function DecryptString(ByVal data As String, ByVal password As String) As String
 
         ' Invalid Base64 throws FormatException here. When called from frm_PDF_Load, that ends the
         ' process.

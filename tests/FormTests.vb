@@ -54,8 +54,8 @@ Public Class FormTests
     Public Sub Start_DecryptsTheCallersConnectionString_AndBadBase64Throws()
         Dim form As New frm_PDF()
         Dim connection As String = "Data Source=127.0.0.1,1;User ID=sa;Password=пароль"
-        Assert.Equal(connection, form.Decrypt2(Caller.Encrypt(connection), Caller.ParametersPassword))
-        Assert.Throws(Of FormatException)(Function() form.Decrypt2("not base64!", Caller.ParametersPassword))
+        Assert.Equal(connection, form.DecryptString(Caller.Encrypt(connection), Caller.ParametersPassword))
+        Assert.Throws(Of FormatException)(Function() form.DecryptString("not base64!", Caller.ParametersPassword))
     End Sub
 
     <Fact>

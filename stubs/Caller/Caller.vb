@@ -1,4 +1,4 @@
-' Stand-in for the calling program: encrypts the connection string the way frm_PDF.Decrypt2
+' Stand-in for the calling program: encrypts the connection string the way frm_PDF.DecryptString
 ' decrypts it and starts GartaNor.exe with the ten start fields, then waits until it ends.
 ' Arguments: the path of GartaNor.exe, the connection string, then fields 1 to 9.
 Imports System.Security.Cryptography
