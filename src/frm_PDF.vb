@@ -31,7 +31,7 @@ Public Class frm_PDF
     Private Sub OpenPDF_Click() Handles btn_LoadFromFile.Click
         Try
             ' A record key of 0 means there is nothing to attach a file to, so no dialog is shown.
-            If myPKDD = "0" Then
+            If myPKDD = 0 Then
                 Exit Sub
             End If
             Dim OD As New OpenFileDialog()
@@ -105,7 +105,7 @@ Public Class frm_PDF
 
     Private Sub frm_PDF_Load() Handles Me.Load
         Try
-            Dim myCommand As String = Command.ToString
+            Dim myCommand As String = Command()
             ' If there are no start parameters, the program ends immediately.
             If myCommand Is Nothing Then End
             If myCommand = "" Then
@@ -117,7 +117,7 @@ Public Class frm_PDF
                 ' the Base64 encrypted connection string, 1 to 7 are numeric keys converted
                 ' implicitly to Long, 8 is the mode and 9 is the link. With fewer fields or a
                 ' non-numeric key, the Catch below ends the process.
-                myConnString = DecryptString(MyarrayTemp(0).ToString, "<parameters-password>")
+                myConnString = DecryptString(MyarrayTemp(0), "<parameters-password>")
                 myNpp = MyarrayTemp(1)
                 myNppColumn = MyarrayTemp(2)
                 myPKDD = MyarrayTemp(3)
@@ -125,8 +125,8 @@ Public Class frm_PDF
                 myPKCH = MyarrayTemp(5)
                 myPKNC = MyarrayTemp(6)
                 IdUser = MyarrayTemp(7)
-                TypeOper = MyarrayTemp(8).ToString
-                LinkPdf = MyarrayTemp(9).ToString
+                TypeOper = MyarrayTemp(8)
+                LinkPdf = MyarrayTemp(9)
             End If
             Me.SetStyle(ControlStyles.UserPaint Or ControlStyles.AllPaintingInWmPaint _
                      Or ControlStyles.ResizeRedraw Or ControlStyles.DoubleBuffer, True)
