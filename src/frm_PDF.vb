@@ -190,8 +190,7 @@ Public Class frm_PDF
     Sub DisplayImage()
         Dim myConn As New SqlClient.SqlConnection(myConnString)
         Try
-            Dim myCommand As New SqlCommand
-            myCommand.Parameters.Clear()
+            Dim myCommand As SqlCommand
             ' The first call returns only the description and @HideNumber. A DBNull @HideNumber
             ' means no document is stored.
             myCommand = InitHPnew("hp_sys_image_get_info", "", myNpp, myNppColumn, myPKMD, myPKDD, myPKNC, myPKCH)
@@ -294,7 +293,7 @@ Public Class frm_PDF
 
     Private Sub Btn_ClearFromBase_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btn_ClearFromBase.Click
         Dim myConn As New SqlClient.SqlConnection(myConnString)
-        Dim myCommand As New SqlCommand
+        Dim myCommand As SqlCommand
         Try
             myCommand = InitHPnew("hp_sys_image_del", "", myNpp, myNppColumn, myPKMD, myPKDD, myPKNC, myPKCH)
             ' For delete, @PrimaryKey_ENP is overwritten with myNpp, and the column goes in
