@@ -208,9 +208,6 @@ Public Class frm_PDF
             txt_Description.Text = myCommand.Parameters("@DescriptionImage").Value.ToString
             If myCommand.Parameters("@HideNumber").Value Is System.DBNull.Value Then
                 txt_Description.Text = "Документ отсутствует"
-                If myConn.State = ConnectionState.Open Then
-                    myConn.Close()
-                End If
                 Exit Sub
             End If
             ' @HideNumber is the key that the second call uses to fetch the data.
